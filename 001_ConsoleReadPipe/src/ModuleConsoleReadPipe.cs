@@ -21,8 +21,8 @@ namespace ConsoleReadPipe
         static bool ReconnectPipe = true;
 
         /// <summary>
-        /// Counts down across reconnect cycles and is never reset. After RetryConnection waits the
-        /// loop stops for good, even if the earlier connections worked.
+        /// Counts down across reconnect cycles; a successful connection sets it back to
+        /// MaxConnection, so only consecutive failed tries stop the loop.
         /// </summary>
         static int RetryConnection = 10;
         static int ReconnectionTime = 2000;
@@ -34,8 +34,8 @@ namespace ConsoleReadPipe
         [STAThread]
         public static void Main()
         {
-            // Ctrl+C is cancelled so the process keeps running. ExitPipeCheck is set but is not
-            // read anywhere in this file.
+            // Ctrl+C is cancelled so the process is not killed; it sets ExitPipeCheck, which ends
+            // the reading and the reconnecting.
             Console.CancelKeyPress += new ConsoleCancelEventHandler(ExitPipe);
             string parametros = Interaction.Command();
 
@@ -135,10 +135,11 @@ namespace ConsoleReadPipe
                             sr = new StreamReader(pipe);
 
                             Console.WriteLine("Connected to {0}", ArgumentList[0]);
+                            RetryConnection = MaxConnection;
 
                             // Display the read text to the console
 
-                            while (true)
+                            while (!ExitPipeCheck)
                             {
 
                                 string temp = sr.ReadLine();
@@ -152,8 +153,9 @@ namespace ConsoleReadPipe
                                     log.WriteLog(temp);
                                 }
 
-                                // EndOfStream blocks until more data arrives or the pipe closes,
-                                // so the loop ends only when the server goes away.
+                                // EndOfStream blocks until more data arrives or the pipe closes, so
+                                // the loop ends when the server goes away, or at the next line after
+                                // Ctrl+C.
                                 if (sr.EndOfStream == true)
                                 {
                                     break;
@@ -191,7 +193,7 @@ namespace ConsoleReadPipe
                     {
                         ReconnectPipe = false;
                     }
-                } while (ReconnectPipe);
+                } while (ReconnectPipe && !ExitPipeCheck);
             }
 
             else
