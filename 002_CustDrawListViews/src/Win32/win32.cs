@@ -67,6 +67,48 @@ namespace CustDrawListViews.Win32
         CDRF_NOTIFYSUBITEMDRAW = 0x00000020
     }
 
+    /// <summary>
+    /// Draw stages of NMCUSTOMDRAW.dwDrawStage; item and sub-item stages or CDDS_ITEM and
+    /// CDDS_SUBITEM into the plain ones.
+    /// </summary>
+    public enum CDDS : int
+    {
+        CDDS_PREPAINT = 0x00000001,
+        CDDS_POSTPAINT = 0x00000002,
+        CDDS_PREERASE = 0x00000003,
+        CDDS_POSTERASE = 0x00000004,
+        CDDS_ITEM = 0x00010000,
+        CDDS_ITEMPREPAINT = (CDDS_ITEM | CDDS_PREPAINT),
+        CDDS_ITEMPOSTPAINT = (CDDS_ITEM | CDDS_POSTPAINT),
+        CDDS_ITEMPREERASE = (CDDS_ITEM | CDDS_PREERASE),
+        CDDS_ITEMPOSTERASE = (CDDS_ITEM | CDDS_POSTERASE),
+        CDDS_SUBITEM = 0x00020000
+    }
+
+    [StructLayout(LayoutKind.Sequential)]
+    public struct NMCUSTOMDRAW
+    {
+        public NMHDR hdr;
+        public uint dwDrawStage;
+        public IntPtr hdc;
+        public RECT rc;
+        public IntPtr dwItemSpec;
+        public uint uItemState;
+        public IntPtr lItemlParam;
+    }
+
+    /// <summary>
+    /// The list view's NMLVCUSTOMDRAW, up to iSubItem; the fields after it are not read.
+    /// </summary>
+    [StructLayout(LayoutKind.Sequential)]
+    public struct MNLVCUSTOMDRAW
+    {
+        public NMCUSTOMDRAW nmcd;
+        public int clrText;
+        public int clrTextBk;
+        public int iSubItem;
+    }
+
     public enum NM : int
     {
         NM_FIRST = 0,
