@@ -24,7 +24,7 @@ Public Class CVersion
     Public Sub SetFromBuild(ByVal FormattedVersion As String)
         Dim var() As String = FormattedVersion.Split(".")
         version = CUInt(var(0))
-        version = version * 10 + var(1) * 10
+        version = version * 10 + var(1)
         ' With only two parts, revision and Build keep their earlier values.
         If var.Length > 2 Then
             revision = CUInt(var(2))
@@ -39,7 +39,7 @@ Public Class CVersion
         If FormattedVersion.Length > 1 Then
             Dim var() As String = FormattedVersion.Split(".")
             version = CUInt(var(0))
-            version = version * 10 + var(1) * 10
+            version = version * 10 + var(1)
             If var.Length > 2 Then
                 Dim rev() As String = var(2).Split(" ")
                 Dim day As String = rev(0)
