@@ -14,6 +14,18 @@ namespace renviza
 		private unsafe FwUpdatePkgManager	*pkt;
 		
 		
+		/// <summary>
+		/// Copies the package into native memory and makes the package manager over it.
+		/// </summary>
+		public unsafe FwUpdatePkgManagerNET( Byte[] package )
+		{
+			size = (uint) package.Length;
+			buf = NativeMethods.NewArray( size );
+			Marshal.Copy( package, 0, (IntPtr) buf, package.Length );
+			pkt = NativeMethods.FwUpdatePkgManager_New( buf, size );
+		}
+		
+		
 		unsafe void ReleaseUnmanagedResources()
 		{
 			// Only pkt is null-checked; buf goes to DeleteArray unconditionally.

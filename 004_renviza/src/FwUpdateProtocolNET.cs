@@ -5,6 +5,13 @@ using System.Windows.Forms;
 
 namespace renviza
 {
+	/// <summary>
+	/// Puts one packet on the wire; true when it was sent.
+	/// </summary>
+	public delegate bool SendFunctionDelegate( Byte ecmd, Byte[] data );
+
+	public delegate void VoidDelegate();
+
 	public class FwUpdateProtocolNET : IDisposable
 	{
 		/// <summary>
@@ -55,6 +62,32 @@ namespace renviza
 	internal System.Threading.Timer		tmr;
 	internal Control					disp;
 	public int							PacketTimeout;
+		
+		
+		/// <summary>
+		/// send puts each packet on the wire; a packet unanswered for packet_timeout ms is met on
+		/// disp's thread by ReplyTimer_Expired_Handler.
+		/// </summary>
+		public unsafe FwUpdateProtocolNET( SendFunctionDelegate send, Control disp, int packet_timeout )
+		{
+			send_func = send;
+			this.disp = disp;
+			PacketTimeout = packet_timeout;
+			tmr = new System.Threading.Timer( Timer_Expired, null, Timeout.Infinite, Timeout.Infinite );
+			userdata = NativeMethods.NewArray( (uint) sizeof( IntPtr ) );
+			*(IntPtr*) userdata = GCHandle.ToIntPtr( GCHandle.Alloc( this ) );
+			prot = NativeMethods.FwUpdateProtocol_New( userdata );
+		}
+		
+		
+		/// <summary>
+		/// Called by the protocol for each packet it sends: arms tmr, then hands it to send_func.
+		/// </summary>
+		internal bool Send_Packet( Byte ecmd, Byte[] data )
+		{
+			tmr.Change( PacketTimeout, Timeout.Infinite );
+			return send_func( ecmd, data );
+		}
 		
 		
 		/// <summary>
