@@ -32,8 +32,11 @@ Public Class BsUpdUtility
         End Using
     End Function
 
-    Private Shared Function ToHex(ByVal Bytes As Byte()) As String
-        Return BitConverter.ToString(Bytes).Replace("-", "").ToLower
+    ''' <summary>The hash of Binary as lower-case hex digits.</summary>
+    Private Function HashOf(ByVal Algorithm As HashAlgorithm) As String
+        Using Algorithm
+            Return BitConverter.ToString(Algorithm.ComputeHash(m_Binary)).Replace("-", "").ToLower
+        End Using
     End Function
 
     Public ReadOnly Property Properties As Dictionary(Of String, String) Implements IBsUtility.Properties
@@ -52,18 +55,14 @@ Public Class BsUpdUtility
     ''' <summary>MD5 of Binary, hex digits.</summary>
     Public ReadOnly Property HashCompute As String
         Get
-            Using md5 As MD5 = MD5.Create
-                Return ToHex(md5.ComputeHash(m_Binary))
-            End Using
+            Return HashOf(MD5.Create)
         End Get
     End Property
 
     ''' <summary>SHA-256 of Binary, hex digits.</summary>
     Public ReadOnly Property HashComputeNew As String
         Get
-            Using sha As SHA256 = SHA256.Create
-                Return ToHex(sha.ComputeHash(m_Binary))
-            End Using
+            Return HashOf(SHA256.Create)
         End Get
     End Property
 
