@@ -153,9 +153,9 @@ namespace renviza
 			if( at != end )
 				return false;
 			uint sum = 0;
-			for( uint i = 0; i < pkt->size - 2; i++ )
+			for( uint i = 0; i < end; i++ )
 				sum += pkt->buf[i];
-			pkt->validated = ( sum & 0xFFFF ) == U16( pkt->buf + pkt->size - 2 );
+			pkt->validated = ( sum & 0xFFFF ) == U16( pkt->buf + end );
 			if( pkt->validated )
 				FwUpdatePkgManager_Reset( pkt );
 			return pkt->validated;
@@ -240,6 +240,7 @@ namespace renviza
 		internal static void FwUpdateProtocol_Abort( FwUpdateProtocol* prot ) { prot->state = Aborted; }
 		internal static bool FwUpdateProtocol_IsIdle( FwUpdateProtocol* prot ) { return prot->state == Idle; }
 		internal static bool FwUpdateProtocol_IsStarted( FwUpdateProtocol* prot ) { return prot->state >= Started && prot->state <= WaitingForQueryReply; }
+		static bool IsWaiting( FwUpdateProtocol* prot ) { return prot->state >= WaitingForStartAck && prot->state <= WaitingForQueryReply; }
 		internal static bool FwUpdateProtocol_IsCompleted( FwUpdateProtocol* prot ) { return prot->state == Finished; }
 		internal static bool FwUpdateProtocol_IsAborted( FwUpdateProtocol* prot ) { return prot->state == Aborted; }
 		internal static bool FwUpdateProtocol_IsErasingSector( FwUpdateProtocol* prot ) { return prot->erasing; }
@@ -270,15 +271,14 @@ namespace renviza
 		}
 
 		/// <summary>
-		/// Makes a new packet with the next sequence number and extra bytes after it, enters
-		/// state and sends it; the state is set first, as the answer may come within the send.
+		/// Makes a new packet, the next sequence number before the extra_len bytes the caller put
+		/// in last_data after it, enters state and sends it; the state is set first, as the answer
+		/// may come within the send.
 		/// </summary>
-		static void SendNew( FwUpdateProtocol* prot, byte cmd, int state, byte* extra, int extra_len )
+		static void SendNew( FwUpdateProtocol* prot, byte cmd, int state, int extra_len )
 		{
 			prot->last_cmd = cmd;
 			PutU32( prot->last_data, prot->sequence++ );
-			for( int i = 0; i < extra_len; i++ )
-				prot->last_data[ 4 + i ] = extra[i];
 			prot->last_len = (ushort) ( 4 + extra_len );
 			prot->sends = 0;
 			prot->state = state;
@@ -288,12 +288,11 @@ namespace renviza
 		/// <summary>StartTransfer: address and firmware id.</summary>
 		static void SendStart( FwUpdateProtocol* prot, uint address )
 		{
-			byte* extra = stackalloc byte[6];
-			PutU32( extra, address );
+			PutU32( prot->last_data + 4, address );
 			int id = FwUpdatePkgManager_GetFirmwareId( prot->pkg );
-			extra[4] = (byte) id;
-			extra[5] = (byte) ( id >> 8 );
-			SendNew( prot, CmdStartTransfer, WaitingForStartAck, extra, 6 );
+			prot->last_data[8] = (byte) id;
+			prot->last_data[9] = (byte) ( id >> 8 );
+			SendNew( prot, CmdStartTransfer, WaitingForStartAck, 6 );
 		}
 
 		/// <summary>
@@ -306,17 +305,16 @@ namespace renviza
 			uint per_address = (uint) FwUpdatePkgManager_GetBytesPerAddress( pkg );
 			uint length = Math.Min( FwUpdateProtocol.MaxBlock - FwUpdateProtocol.MaxBlock % per_address,
 				FwUpdatePkgManager_GetSectionBytesCount( pkg, pkg->section ) - pkg->offset );
-			byte* extra = stackalloc byte[ 4 + FwUpdateProtocol.MaxBlock ];
 			uint address = AddressOf( pkg, pkg->section, pkg->offset );
-			PutU32( extra, address );
+			PutU32( prot->last_data + 4, address );
 			byte* data = (byte*) FwUpdatePkgManager_GetSectionData( pkg, pkg->section ) + pkg->offset;
 			for( uint i = 0; i < length; i++ )
-				extra[ 4 + i ] = data[i];
+				prot->last_data[ 8 + i ] = data[i];
 			prot->prev_address = prot->last_address;
 			prot->last_address = address;
 			prot->block_section = pkg->section;
 			prot->block_length = length;
-			SendNew( prot, CmdTransferData, WaitingForBlockAck, extra, (int) ( 4 + length ) );
+			SendNew( prot, CmdTransferData, WaitingForBlockAck, (int) ( 4 + length ) );
 		}
 
 		internal static bool FwUpdateProtocol_Start( FwUpdateProtocol* prot, bool boot_fw )
@@ -338,7 +336,7 @@ namespace renviza
 		internal static bool FwUpdateProtocol_Receive_Packet_Handler( FwUpdateProtocol* prot, byte ecmd, byte* data, ushort data_len )
 		{
 			bool query = prot->state == WaitingForQueryReply;
-			if( prot->state < WaitingForStartAck || prot->state > WaitingForQueryReply
+			if( !IsWaiting( prot )
 				|| ecmd != ( query ? CmdQueryReply : CmdAck ) || data_len < ( query ? 5 : 4 )
 				|| U32( data ) != U32( prot->last_data ) )
 				return false;
@@ -356,7 +354,7 @@ namespace renviza
 					pkg->offset += prot->block_length;
 					Normalize( pkg );
 					if( FwUpdatePkgManager_Eof( pkg ) )
-						SendNew( prot, CmdEndTransfer, WaitingForEndAck, null, 0 );
+						SendNew( prot, CmdEndTransfer, WaitingForEndAck, 0 );
 					else if( pkg->section == prot->block_section )
 						SendBlock( prot );
 					else
@@ -364,14 +362,14 @@ namespace renviza
 					break;
 
 				case WaitingForEndAck:
-					SendNew( prot, CmdQueryProgress, WaitingForQueryReply, null, 0 );
+					SendNew( prot, CmdQueryProgress, WaitingForQueryReply, 0 );
 					break;
 
 				case WaitingForQueryReply:
 					if( data[4] == 1 )
 						prot->erasing = true;
 					else if( data[4] == 0 )
-						SendNew( prot, CmdResetRequest, Finished, null, 0 );
+						SendNew( prot, CmdResetRequest, Finished, 0 );
 					break;
 			}
 			return true;
@@ -383,7 +381,7 @@ namespace renviza
 		/// </summary>
 		internal static void FwUpdateProtocol_ReplyTimer_Expired_Handler( FwUpdateProtocol* prot )
 		{
-			if( prot->state < WaitingForStartAck || prot->state > WaitingForQueryReply )
+			if( !IsWaiting( prot ) )
 				return;
 			if( prot->sends >= 3 )
 				prot->state = Aborted;
