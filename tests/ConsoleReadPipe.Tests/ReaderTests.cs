@@ -96,9 +96,17 @@ namespace ConsoleReadPipe.Tests
             {
                 Serve(pipe, "connection " + i).Dispose();
             }
+            var third = System.Threading.Tasks.Task.Run(() =>
+            {
+                string line;
+                while ((line = reader.StandardOutput.ReadLine()) != null)
+                    if (line.Contains("connection 3")) return true;
+                return false;
+            });
+            bool printed = third.Wait(30000) && third.Result;
             reader.Kill();
-            string output = Finish(reader, 10);
-            Assert.Contains("connection 3", output);
+            reader.WaitForExit(10000);
+            Assert.True(printed, "the reader did not print connection 3");
         }
 
         [Fact]
