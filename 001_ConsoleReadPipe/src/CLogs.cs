@@ -103,10 +103,9 @@ namespace ConsoleReadPipe
 					{
 						text = string.Join("\t", Options);
 					}
-					// The literal "\t" markers are replaced after formatting so each field is
-					// tab-separated. With PrintDate off, the line starts with an empty field
-					// followed by a tab.
-					string text1 = string.Format("{0}\\t{1}\\t{2}\\t{3}", Interaction.IIf(_PrintDate, "[" + GetInstantTime() + "]", ""), Description, Section, text).Replace("\\t", "\t");
+					// Each field is tab-separated. With PrintDate off, the line starts with an
+					// empty field followed by a tab.
+					string text1 = string.Format("{0}\t{1}\t{2}\t{3}", Interaction.IIf(_PrintDate, "[" + GetInstantTime() + "]", ""), Description, Section, text);
 					streamWriter.WriteLine(text1);
 					streamWriter.Close();
 				}
@@ -214,17 +213,13 @@ namespace ConsoleReadPipe
 			DateTime dateTime = DateAndTime.Now;
 			int hour = dateTime.Hour;
 			string hs = hour.ToString("00");
-			dateTime = DateAndTime.Now;
 			int minute = dateTime.Minute;
 			string ms = minute.ToString("00");
-			dateTime = DateAndTime.Now;
 			int second = dateTime.Second;
 			string ss = second.ToString("00");
-			dateTime = DateAndTime.Now;
 			int millisecond = dateTime.Millisecond;
 			string mss = millisecond.ToString("000");
-			// Each part reads the clock again, so the parts can come from different instants
-			// around a second boundary. Example output: "14.05.09:123 -- ".
+			// All parts come from one reading of the clock. Example output: "14.05.09:123 -- ".
 			return hs + "." + ms + "." + ss + ":" + mss + " -- ";
 		}
 		private bool CheckFolder(string Folder)
@@ -236,13 +231,13 @@ namespace ConsoleReadPipe
 			// so the default folder is kept.
 			if (Folder.Length > 3)
 			{
-				// The root is "\\" for a UNC path, empty for a path that starts with a separator,
-				// and the drive, such as "C:", otherwise. Folders are then created one level at a
-				// time beneath it.
-				root = Conversions.ToString(Interaction.IIf(Folder.StartsWith("\\\\"), Folder.Substring(0, checked(Folder.IndexOf("\\") + 1)), Interaction.IIf(Folder.StartsWith(Conversions.ToString(System.IO.Path.DirectorySeparatorChar)), "", Folder.Substring(0, 2))));
+				// The root is the server, such as \\server\, for a UNC path, empty for a path that
+				// starts with a separator, and the drive, such as "C:", otherwise. Folders are
+				// then created one level at a time beneath it.
+				root = Conversions.ToString(Interaction.IIf(Folder.StartsWith("\\\\"), Folder.Substring(0, checked(Folder.IndexOf("\\", 2) + 1)), Interaction.IIf(Folder.StartsWith(Conversions.ToString(System.IO.Path.DirectorySeparatorChar)), "", Folder.Substring(0, 2))));
                 if (Operators.CompareString(root, "", false) != 0)
                 {
-                    Folder = Folder.Replace(root, "");
+                    Folder = Folder.Substring(root.Length);
                 }
 
                 char separator = System.IO.Path.DirectorySeparatorChar;

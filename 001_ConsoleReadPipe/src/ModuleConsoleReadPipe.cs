@@ -34,8 +34,8 @@ namespace ConsoleReadPipe
         [STAThread]
         public static void Main()
         {
-            // Ctrl+C is cancelled so the process is not killed; it sets ExitPipeCheck, which ends
-            // the reading and the reconnecting.
+            // Ctrl+C is cancelled so the process is not killed; it sets ExitPipeCheck and closes the
+            // reader, which ends the reading and the reconnecting.
             Console.CancelKeyPress += new ConsoleCancelEventHandler(ExitPipe);
             string parametros = Interaction.Command();
 
@@ -154,8 +154,8 @@ namespace ConsoleReadPipe
                                 }
 
                                 // EndOfStream blocks until more data arrives or the pipe closes, so
-                                // the loop ends when the server goes away, or at the next line after
-                                // Ctrl+C.
+                                // the loop ends when the server goes away, or when Ctrl+C closes the
+                                // reader.
                                 if (sr.EndOfStream == true)
                                 {
                                     break;
@@ -218,6 +218,7 @@ namespace ConsoleReadPipe
 
             args.Cancel = true;
             ExitPipeCheck = true;
+            sr?.Close();
 
 
         }

@@ -19,6 +19,9 @@ namespace ConsoleReadPipe.Tests
             Assert.True(Directory.Exists(folder));
             log.WriteLog("made");
             Assert.True(File.Exists(DayFile(folder)));
+            string share = NewFolder();
+            new CLogs("\\" + share.Replace('/', '\\') + "\\logs", 0).WriteLog("on a share");
+            Assert.True(File.Exists(DayFile(Path.Combine(share, "logs"))));
         }
 
         [Fact]
@@ -57,10 +60,10 @@ namespace ConsoleReadPipe.Tests
             var log = new CLogs(folder, 0);
             log.WriteLog("dated", "Section", new[] { "o1", "o2" });
             log.PrintDate = false;
-            log.WriteLog("plain");
+            log.WriteLog(@"plain C:\temp");
             string[] lines = File.ReadAllLines(DayFile(folder));
             Assert.Matches(@"^\[\d\d\.\d\d\.\d\d:\d\d\d -- \]\tdated\tSection\to1\to2$", lines[0].TrimStart('\uFEFF'));
-            Assert.Equal("\tplain\t\t", lines[1]);
+            Assert.Equal("\tplain C:\\temp\t\t", lines[1]);
         }
     }
 }

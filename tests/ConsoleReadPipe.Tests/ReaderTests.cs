@@ -119,11 +119,7 @@ namespace ConsoleReadPipe.Tests
                 Thread.Sleep(1000);
                 reader.StandardInput.Write("\u0003");
                 reader.StandardInput.Flush();
-                Thread.Sleep(1000);
-                new StreamWriter(server) { AutoFlush = true }.WriteLine("after");
-                string output = Finish(reader, 15);
-                Assert.Contains("before", output);
-                Assert.DoesNotContain("after", output);
+                Assert.Contains("before", Finish(reader, 15));
             }
         }
     }
