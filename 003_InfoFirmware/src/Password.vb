@@ -174,6 +174,7 @@ Public Class Password
     Private Sub Ok_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Ok.Click
         'only return sucessful
         'check password
+        m_Result = False
         If m_CaseSensitivity Then
             If m_password.Contains(TxtPassword.Text) Then
                 m_Result = True

@@ -25,10 +25,10 @@ Public Class CVersion
         Dim var() As String = FormattedVersion.Split(".")
         version = CUInt(var(0))
         version = version * 10 + var(1)
-        ' With only two parts, revision and Build keep their earlier values.
+        ' With only two parts, revision and Build keep their earlier values; with three, Build does.
         If var.Length > 2 Then
             revision = CUInt(var(2))
-            Build = CUInt(var(3))
+            If var.Length > 3 Then Build = CUInt(var(3))
         End If
     End Sub
 

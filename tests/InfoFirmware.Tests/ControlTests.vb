@@ -34,6 +34,11 @@ Public Class PasswordTests
         Assert.True(Results(1).Successful)
         Assert.True(p.Result)
         Assert.False(p.Visible)
+        p.ShowPassword()
+        p.TxtPassword.Text = "wrong"
+        p.Ok.PerformClick()
+        Assert.False(Results(2).Successful)
+        Assert.False(p.Result)
     End Sub
 
     <Fact>
@@ -76,6 +81,8 @@ Public Class VersionTests
         Assert.Equal("v10.2.150322 14:30", back.ToFormat)
         back.SetFromBuild("10.2.45455.12308")
         Assert.Equal("v10.2.150322 14:30", back.ToFormat)
+        back.SetFromBuild("10.3.45455")
+        Assert.Equal("v10.3.150322 14:30", back.ToFormat)
     End Sub
 
     <Fact>
