@@ -165,7 +165,8 @@ namespace CustDrawListViews
             // dwItemSpec holds the row index for item and sub-item stages.
             ListViewItem lvi = Items[par.nmcd.dwItemSpec.ToInt32()];
 
-            if (!lvi.UseItemStyleForSubItems)
+            // A column past the item's sub-items keeps the control's colours.
+            if (!lvi.UseItemStyleForSubItems && par.iSubItem < lvi.SubItems.Count)
             {
                 // The colours take effect because CustomDrawHandler writes the changed structure
                 // back to lParam.
@@ -215,7 +216,7 @@ namespace CustDrawListViews
                 if (!lvi.ShowCheckBox)
                 {
                     // Paints over the check box already drawn so that it disappears.
-                    gfx.FillRectangle(new SolidBrush(SystemColors.Window), r);
+                    gfx.FillRectangle(SystemBrushes.Window, r);
                 }
                 else if (!lvi.CheckBoxEnabled)
                 {
@@ -226,7 +227,7 @@ namespace CustDrawListViews
                         chk.DrawToBitmap(bmp, new Rectangle(0, 0, chk.Width, chk.Height));
                         // The area is cleared first so no part of the native check box shows
                         // around the smaller picture.
-                        gfx.FillRectangle(new SolidBrush(SystemColors.Window), r);
+                        gfx.FillRectangle(SystemBrushes.Window, r);
                         gfx.DrawImage(bmp,
                                             new Rectangle(r.X + 2, r.Y + (r.Height - 16) / 2, 16, 16),
                                             new Rectangle(0, 3 /* because the actual drawn area of a checkbox drawn onto a bitmap is offset */, 16, 16),

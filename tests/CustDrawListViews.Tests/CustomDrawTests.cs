@@ -21,7 +21,7 @@ namespace CustDrawListViews.Tests
             plain.SubItems.Add("note", Color.FromArgb(0x12, 0x34, 0x56), Color.FromArgb(0xAB, 0xCD, 0xEF), list.Font);
             var hidden = new SelectVisibleCheckboxListViewItem("Hidden") { ShowCheckBox = false };
             hidden.SubItems.Add("note", Color.FromArgb(0x12, 0x34, 0x56), Color.FromArgb(0xAB, 0xCD, 0xEF), list.Font);
-            list.Items.AddRange(new ListViewItem[] { plain, hidden, new SelectVisibleCheckboxListViewItem("Disabled") { CheckBoxEnabled = false } });
+            list.Items.AddRange(new ListViewItem[] { plain, hidden, new SelectVisibleCheckboxListViewItem("Disabled") { CheckBoxEnabled = false, UseItemStyleForSubItems = false } });
             list.CreateControl();
             using (var g = Graphics.FromImage(canvas)) g.Clear(Paper);
         }
@@ -109,6 +109,7 @@ namespace CustDrawListViews.Tests
         [Theory]
         [InlineData(0, 0x563412, 0xEFCDAB, CDRF.CDRF_NOTIFYPOSTPAINT | CDRF.CDRF_NEWFONT)]
         [InlineData(1, 7, 9, CDRF.CDRF_NOTIFYPOSTPAINT)]
+        [InlineData(2, 7, 9, CDRF.CDRF_NOTIFYPOSTPAINT)]
         public void SubItemPrePaintTakesTheSubItemColoursUnlessTheItemStyleRules(int item, int text, int back, CDRF result)
         {
             var cd = new MNLVCUSTOMDRAW { clrText = 7, clrTextBk = 9, iSubItem = 1 };
