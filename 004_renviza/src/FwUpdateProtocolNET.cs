@@ -100,16 +100,20 @@ namespace renviza
 		
 		
 		/// <summary>
-		/// Same native call as ReplyTimer_Expired_Handler, run on the control's thread.
+		/// Same native call as ReplyTimer_Expired_Handler, run on the control's thread; an expiry
+		/// that was already on its way when the protocol was disposed does nothing.
 		/// </summary>
 		internal unsafe void Run_Timer_Expired() {
-			NativeMethods.FwUpdateProtocol_ReplyTimer_Expired_Handler( prot );
+			if( prot != null )
+				NativeMethods.FwUpdateProtocol_ReplyTimer_Expired_Handler( prot );
 		}
 		
 		
 		unsafe void ReleaseUnmanagedResources()
 		{
+			tmr.Dispose();
 			NativeMethods.Delete( prot );
+			prot = null;
 			NativeMethods.Delete( userdata );
 		}
 		

@@ -134,6 +134,17 @@ namespace renviza.Tests
         }
 
         [Fact]
+        public void ADisposedProtocolsTimerLeavesTheMemoryItFreedAlone()
+        {
+            Start(50).Dispose();
+            sent.Clear();
+            Start();
+            Thread.Sleep(200);
+            Application.DoEvents();
+            Assert.Single(sent);
+        }
+
+        [Fact]
         public void AbortStopsTheUpdate()
         {
             Start();
