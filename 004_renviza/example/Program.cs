@@ -46,7 +46,6 @@ namespace renviza.Example
                         Application.DoEvents();
                         Thread.Sleep(1);
                     }
-                    prot.ResetTimer();
                     Console.WriteLine("Progress {0}%, end state {1}", (int)(prot.GetProgressFraction() * 100), prot.GetState());
                 }
                 bool match = device.Memory.Values.SelectMany(b => b)

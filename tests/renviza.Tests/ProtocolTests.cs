@@ -25,7 +25,6 @@ namespace renviza.Tests
 
         public void Dispose()
         {
-            prot.ResetTimer();
             prot.Dispose();
             pkg.Dispose();
             disp.Dispose();
