@@ -10,7 +10,7 @@ namespace CustDrawListViews
 	/// List view that can hide the check box of an item or draw it disabled.
 	/// </summary>
 	//=========================================================================
-	public class SelectVisibleCheckboxListView : System.Windows.Forms.ListView, ICustomDraw<Win32.MNLVCUSTOMDRAW>
+	public class SelectVisibleCheckboxListView : System.Windows.Forms.ListView, ICustomDraw<Win32.NMLVCUSTOMDRAW>
 	{
         //=====================================================================
         // Windows Form Designer variables
@@ -29,7 +29,7 @@ namespace CustDrawListViews
         /// Instantiate a custom draw handler for a Multi-Column List view.
         /// </summary>
         //---------------------------------------------------------------------
-        private CustomDrawHandler<Win32.MNLVCUSTOMDRAW> m_custDrawHandler = null;
+        private CustomDrawHandler<Win32.NMLVCUSTOMDRAW> m_custDrawHandler = null;
 
 		//=====================================================================
 		// Construction/Destruction
@@ -57,7 +57,7 @@ namespace CustDrawListViews
 			}
 
             // Initialize the ICustomDraw compliant handler class.
-            m_custDrawHandler = new CustomDrawHandler<Win32.MNLVCUSTOMDRAW>(this);
+            m_custDrawHandler = new CustomDrawHandler<Win32.NMLVCUSTOMDRAW>(this);
 		}
 
 
@@ -116,7 +116,7 @@ namespace CustDrawListViews
         } // End of WndProc method
 
 
-        public int OnPrePaint(int idCtrl, ref Win32.MNLVCUSTOMDRAW par)
+        public int OnPrePaint(int idCtrl, ref Win32.NMLVCUSTOMDRAW par)
         {
             // Asks for per-item notifications at the start of each paint cycle; without this, none
             // of the item or sub-item methods below are called.
@@ -124,22 +124,22 @@ namespace CustDrawListViews
                 | (int)Win32.CDRF.CDRF_NOTIFYSUBITEMDRAW;
         }
 
-        public int OnPostPaint(int idCtrl, ref Win32.MNLVCUSTOMDRAW par)
+        public int OnPostPaint(int idCtrl, ref Win32.NMLVCUSTOMDRAW par)
         {
             return (int)Win32.CDRF.CDRF_DODEFAULT;
         }
 
-        public int OnPreErase(int idCtrl, ref Win32.MNLVCUSTOMDRAW par)
+        public int OnPreErase(int idCtrl, ref Win32.NMLVCUSTOMDRAW par)
         {
             return (int)Win32.CDRF.CDRF_DODEFAULT;
         }
 
-        public int OnPostErase(int idCtrl, ref Win32.MNLVCUSTOMDRAW par)
+        public int OnPostErase(int idCtrl, ref Win32.NMLVCUSTOMDRAW par)
         {
             return (int)Win32.CDRF.CDRF_DODEFAULT;
         }
 
-        public int OnItemPrePaint(int idCtrl, ref Win32.MNLVCUSTOMDRAW par)
+        public int OnItemPrePaint(int idCtrl, ref Win32.NMLVCUSTOMDRAW par)
         {
             // NOTIFYPOSTPAINT is what makes OnItemPostPaint run, so the check box can be painted
             // over after the control has drawn the row.
@@ -158,7 +158,7 @@ namespace CustDrawListViews
         /// </param>
         /// <returns></returns>
         //---------------------------------------------------------------------
-        public int OnSubItemPrePaint(int idCtrl, ref Win32.MNLVCUSTOMDRAW par)
+        public int OnSubItemPrePaint(int idCtrl, ref Win32.NMLVCUSTOMDRAW par)
         {
             int iRv = (int)Win32.CDRF.CDRF_NOTIFYPOSTPAINT;
 
@@ -189,7 +189,7 @@ namespace CustDrawListViews
         /// <param name="par"></param>
         /// <returns></returns>
         //---------------------------------------------------------------------
-        public int OnItemPostPaint(int idCtrl, ref Win32.MNLVCUSTOMDRAW par)
+        public int OnItemPostPaint(int idCtrl, ref Win32.NMLVCUSTOMDRAW par)
         {
             // Draw checkbox
             SelectVisibleCheckboxListViewItem lvi = this.Items[par.nmcd.dwItemSpec.ToInt32()] as SelectVisibleCheckboxListViewItem ;
@@ -249,17 +249,17 @@ namespace CustDrawListViews
             return (int)Win32.CDRF.CDRF_SKIPDEFAULT;
 		}
 
-        public int OnItemPreErase(int idCtrl, ref Win32.MNLVCUSTOMDRAW par)
+        public int OnItemPreErase(int idCtrl, ref Win32.NMLVCUSTOMDRAW par)
         {
             return (int)Win32.CDRF.CDRF_DODEFAULT;
         }
 
-        public int OnItemPostErase(int idCtrl, ref Win32.MNLVCUSTOMDRAW par)
+        public int OnItemPostErase(int idCtrl, ref Win32.NMLVCUSTOMDRAW par)
         {
             return (int)Win32.CDRF.CDRF_DODEFAULT;
         }
 
-        public int OnSubItemPostPaint(int idCtrl, ref Win32.MNLVCUSTOMDRAW par)
+        public int OnSubItemPostPaint(int idCtrl, ref Win32.NMLVCUSTOMDRAW par)
         {
             return (int)Win32.CDRF.CDRF_DODEFAULT;
         }

@@ -33,13 +33,13 @@ namespace CustDrawListViews.Tests
         }
 
         /// <summary>Sends the reflected NM_CUSTOMDRAW as Windows' list view does; returns the result and the structure after it.</summary>
-        int Draw(CDDS stage, int item, ref MNLVCUSTOMDRAW cd, IntPtr? from = null, int code = (int)NM.NM_CUSTOMDRAW)
+        int Draw(CDDS stage, int item, ref NMLVCUSTOMDRAW cd, IntPtr? from = null, int code = (int)NM.NM_CUSTOMDRAW)
         {
             cd.nmcd.hdr.hwndFrom = from ?? list.Handle;
             cd.nmcd.hdr.code = code;
             cd.nmcd.dwDrawStage = (uint)stage;
             cd.nmcd.dwItemSpec = (IntPtr)item;
-            IntPtr lParam = Marshal.AllocHGlobal(Marshal.SizeOf(typeof(MNLVCUSTOMDRAW)));
+            IntPtr lParam = Marshal.AllocHGlobal(Marshal.SizeOf(typeof(NMLVCUSTOMDRAW)));
             using (var g = Graphics.FromImage(canvas))
             {
                 cd.nmcd.hdc = g.GetHdc();
@@ -48,7 +48,7 @@ namespace CustDrawListViews.Tests
                     Marshal.StructureToPtr(cd, lParam, false);
                     var m = Message.Create(list.Handle, (int)OCM.OCM_NOTIFY, IntPtr.Zero, lParam);
                     list.WindowTarget.OnMessage(ref m);
-                    cd = (MNLVCUSTOMDRAW)Marshal.PtrToStructure(lParam, typeof(MNLVCUSTOMDRAW));
+                    cd = (NMLVCUSTOMDRAW)Marshal.PtrToStructure(lParam, typeof(NMLVCUSTOMDRAW));
                     return m.Result.ToInt32();
                 }
                 finally
@@ -61,7 +61,7 @@ namespace CustDrawListViews.Tests
 
         int Draw(CDDS stage, int item)
         {
-            var cd = new MNLVCUSTOMDRAW();
+            var cd = new NMLVCUSTOMDRAW();
             return Draw(stage, item, ref cd);
         }
 
@@ -112,7 +112,7 @@ namespace CustDrawListViews.Tests
         [InlineData(2, 7, 9, CDRF.CDRF_NOTIFYPOSTPAINT)]
         public void SubItemPrePaintTakesTheSubItemColoursUnlessTheItemStyleRules(int item, int text, int back, CDRF result)
         {
-            var cd = new MNLVCUSTOMDRAW { clrText = 7, clrTextBk = 9, iSubItem = 1 };
+            var cd = new NMLVCUSTOMDRAW { clrText = 7, clrTextBk = 9, iSubItem = 1 };
             Assert.Equal((int)result, Draw(CDDS.CDDS_SUBITEM | CDDS.CDDS_ITEMPREPAINT, item, ref cd));
             Assert.Equal(text, cd.clrText);
             Assert.Equal(back, cd.clrTextBk);
@@ -121,13 +121,13 @@ namespace CustDrawListViews.Tests
         [Fact]
         public void NotificationsThatAreNotThisWindowsCustomDrawGoToTheBaseControl()
         {
-            var handler = new CustomDrawHandler<MNLVCUSTOMDRAW>(list);
-            var cd = new MNLVCUSTOMDRAW();
+            var handler = new CustomDrawHandler<NMLVCUSTOMDRAW>(list);
+            var cd = new NMLVCUSTOMDRAW();
             foreach (var (from, code) in new[] { (IntPtr.Zero + 1234, (int)NM.NM_CUSTOMDRAW), (list.Handle, -2) })
             {
                 cd.nmcd.hdr.hwndFrom = from;
                 cd.nmcd.hdr.code = code;
-                IntPtr lParam = Marshal.AllocHGlobal(Marshal.SizeOf(typeof(MNLVCUSTOMDRAW)));
+                IntPtr lParam = Marshal.AllocHGlobal(Marshal.SizeOf(typeof(NMLVCUSTOMDRAW)));
                 Marshal.StructureToPtr(cd, lParam, false);
                 var m = Message.Create(list.Handle, (int)OCM.OCM_NOTIFY, IntPtr.Zero, lParam);
                 handler.HandleReflectedCustDrawMessage(ref m);

@@ -101,7 +101,7 @@ namespace CustDrawListViews.Win32
     /// The list view's NMLVCUSTOMDRAW, up to iSubItem; the fields after it are not read.
     /// </summary>
     [StructLayout(LayoutKind.Sequential)]
-    public struct MNLVCUSTOMDRAW
+    public struct NMLVCUSTOMDRAW
     {
         public NMCUSTOMDRAW nmcd;
         public int clrText;
