@@ -268,10 +268,8 @@ namespace CustDrawListViews
         {
             get
             {
-                // The explicit interface cast reads the control's native handle; the custom-draw
-                // handler compares it with hwndFrom.
-                IWin32Window parent = (IWin32Window)this;
-                return parent.Handle;
+                // The control's native handle; the custom-draw handler compares it with hwndFrom.
+                return Handle;
             }
         }
     }
