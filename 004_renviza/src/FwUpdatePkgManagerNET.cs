@@ -91,18 +91,16 @@ namespace renviza
 		
 		public unsafe Byte[] GetSectionData( int pos )
 		{
-			Byte[] section_data = null;
 			// The uint count is cast to int, so the managed array is sized exactly to the native
 			// section length; a zero-length section yields an empty array.
 			int sect_size = (int)GetSectionBytesCount( pos );
-			section_data = new Byte[ sect_size ];
+			Byte[] section_data = new Byte[ sect_size ];
 			
 			sbyte* ch = NativeMethods.FwUpdatePkgManager_GetSectionData( pkt, pos );		
-			IntPtr addr = (IntPtr) ch;
 			
 			// Copies into managed memory so callers never hold a pointer into storage owned by
 			// pkt.
-			Marshal.Copy(addr, section_data, 0, section_data.Length);
+			Marshal.Copy((IntPtr) ch, section_data, 0, section_data.Length);
 			return section_data;
 		}
 		

@@ -128,7 +128,7 @@ namespace renviza
 		}
 		
 		
-		public unsafe bool Start([MarshalAs(UnmanagedType.U1)] bool boot_fw) 
+		public unsafe bool Start(bool boot_fw) 
 		{
 			return NativeMethods.FwUpdateProtocol_Start( prot, boot_fw );
 		}
@@ -240,8 +240,7 @@ namespace renviza
 				// The native copy is freed right after the handler returns, so the native side
 				// must not keep data_ptr beyond the call.
 				data_ptr = (Byte*) NativeMethods.NewArray( data_len );
-				IntPtr addr = (IntPtr) data_ptr;
-				Marshal.Copy(data, 0, addr, data_len);
+				Marshal.Copy(data, 0, (IntPtr) data_ptr, data_len);
 			}
 			
 			
@@ -261,9 +260,9 @@ namespace renviza
 		
 		public void ResetTimer()
 		{
-			// Change(-1, -1) is Timeout.Infinite for both due time and period: it stops the timer
-			// without disposing it, and a later Change can restart it.
-			tmr.Change( -1, -1 );
+			// Infinite due time and period stop the timer without disposing it, and a later Change
+			// can restart it.
+			tmr.Change( Timeout.Infinite, Timeout.Infinite );
 		}
 		
 
