@@ -3,9 +3,6 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
 using System.Text;
-using System.Linq;
-using System.Runtime.CompilerServices;
-using Microsoft.VisualBasic.CompilerServices;
 using Microsoft.VisualBasic;
 
 namespace ConsoleReadPipe
@@ -16,7 +13,7 @@ namespace ConsoleReadPipe
 	/// </summary>
 	public class CLogs : IDisposable
 	{
-		private string _WorkDirecotry;
+		private string _WorkDirectory;
 		private string _FileName;
 		private long _MaxSizeFile;
 		private long _MaxDayHistory;
@@ -29,7 +26,7 @@ namespace ConsoleReadPipe
 		/// </summary>
 		public CLogs(string Work_Folder = null, int MaxDaySave = 0)
 		{
-			_WorkDirecotry = Path.Combine(My.MyProject.Application.Info.DirectoryPath, "Logs");
+			_WorkDirectory = Path.Combine(My.MyProject.Application.Info.DirectoryPath, "Logs");
 			_FileName = "Log_{0}.txt";
 			_MaxSizeFile = 0L;
 			_MaxDayHistory = 0L;
@@ -44,7 +41,7 @@ namespace ConsoleReadPipe
 				}
 				else
 				{
-					_WorkDirecotry = Work_Folder;
+					_WorkDirectory = Work_Folder;
 				}
 			}
 		}
@@ -55,93 +52,67 @@ namespace ConsoleReadPipe
 		/// </summary>
 		private List<FileInfo> GetFileToRemove(string Path, string FileName = "Log_{0}.txt", long MaxDay = 0L)
 		{
-			List<FileInfo> arrayList = new List<FileInfo>();
-			string[] arrayOfStrings = Directory.GetFiles(Path, string.Format(FileName, "*"));
-			int num1 = 0;
-			int num = checked(arrayOfStrings.Length - 1);
-			int num2 = 0;
-			if (num >= 0)
+			List<FileInfo> filesToRemove = new List<FileInfo>();
+			foreach (string fileName in Directory.GetFiles(Path, string.Format(FileName, "*")))
 			{
-				num2 = num;
-				for (num1 = 0; num1 <= num2; num1 = checked(num1 + 1))
+				FileInfo fileInfo = new FileInfo(fileName);
+				if (DateAndTime.DateDiff(DateInterval.Day, fileInfo.CreationTime, DateAndTime.Now.Date) > MaxDay)
 				{
-					string fileName = arrayOfStrings[num1];
-					FileInfo fileInfo = new FileInfo(fileName);
-					if (DateAndTime.DateDiff(DateInterval.Day, fileInfo.CreationTime, DateAndTime.Now.Date, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) > MaxDay)
-					{
-						arrayList.Add(fileInfo);
-					}
+					filesToRemove.Add(fileInfo);
 				}
 			}
-			return arrayList;
+			return filesToRemove;
 		}
 		public void WriteLog(string Description, string Section = "", string[] Options = null)
 		{
 			// The date in the file name is taken at every write, so a new file starts after
 			// midnight without any reset.
-			_FullNameFile = _WorkDirecotry + Conversions.ToString(Path.DirectorySeparatorChar) + string.Format(_FileName, DateAndTime.Now.ToString("yyMMdd"));
-			long num;
+			_FullNameFile = _WorkDirectory + Path.DirectorySeparatorChar + string.Format(_FileName, DateAndTime.Now.ToString("yyMMdd"));
+			long fileNumber;
 			// Rollover only applies when MaxSizeOfFile is above zero. The loop adds _1, _2, ...
 			// after the date until it finds a file that is missing or no larger than the limit.
 			// For example, Log_240105.txt over the limit leads to a write to Log_240105_1.txt.
 			if (_MaxSizeFile > 0L && File.Exists(_FullNameFile))
 			{
-				num = 1L;
+				fileNumber = 1L;
 				while (File.Exists(_FullNameFile) && new FileInfo(_FullNameFile).Length > _MaxSizeFile)
 				{
-					_FullNameFile = _WorkDirecotry + Conversions.ToString(Path.DirectorySeparatorChar) + string.Format(_FileName, DateAndTime.Now.ToString("yyMMdd") + "_" + Conversions.ToString(num));
-					num = checked(num + 1L);
+					_FullNameFile = _WorkDirectory + Path.DirectorySeparatorChar + string.Format(_FileName, DateAndTime.Now.ToString("yyMMdd") + "_" + fileNumber);
+					fileNumber++;
 				}
 			}
 			try
 			{
-				StreamWriter streamWriter = new StreamWriter(_FullNameFile, true, Encoding.UTF8);
-				try
+				using (StreamWriter streamWriter = new StreamWriter(_FullNameFile, true, Encoding.UTF8))
 				{
-					string text = "";
+					string options = "";
 					if (Options != null)
 					{
-						text = string.Join("\t", Options);
+						options = string.Join("\t", Options);
 					}
 					// Each field is tab-separated. With PrintDate off, the line starts with an
 					// empty field followed by a tab.
-					string text1 = string.Format("{0}\t{1}\t{2}\t{3}", Interaction.IIf(_PrintDate, "[" + GetInstantTime() + "]", ""), Description, Section, text);
-					streamWriter.WriteLine(text1);
-					streamWriter.Close();
-				}
-				finally
-				{
-					if (streamWriter != null)
-					{
-						((IDisposable)streamWriter).Dispose();
-					}
+					string line = string.Format("{0}\t{1}\t{2}\t{3}", _PrintDate ? "[" + GetInstantTime() + "]" : "", Description, Section, options);
+					streamWriter.WriteLine(line);
 				}
 			}
 			catch (Exception ex)
 			{
-				ProjectData.SetProjectError(ex);
-				string message = ex.Message;
-				EventLog.WriteEntry(My.MyProject.Application.Info.AssemblyName, message, EventLogEntryType.Error);
-				ProjectData.ClearProjectError();
+				EventLog.WriteEntry(My.MyProject.Application.Info.AssemblyName, ex.Message, EventLogEntryType.Error);
 			}
 			// The age cleanup runs after every write, not once per day. It is skipped when the
 			// folder holds one file or fewer.
-			if (_MaxDayHistory > 0L && Directory.GetFiles(_WorkDirecotry).Length > 1)
+			if (_MaxDayHistory > 0L && Directory.GetFiles(_WorkDirectory).Length > 1)
 			{
-				List<FileInfo>.Enumerator enumerator = GetFileToRemove(_WorkDirecotry, _FileName, _MaxDayHistory).GetEnumerator();
-				while (enumerator.MoveNext())
+				foreach (FileInfo fileToRemove in GetFileToRemove(_WorkDirectory, _FileName, _MaxDayHistory))
 				{
-					FileInfo current = enumerator.Current;
 					try
 					{
-						current.Delete();
+						fileToRemove.Delete();
 					}
-					catch (Exception ex4)
+					catch (Exception ex)
 					{
-						ProjectData.SetProjectError(ex4);
-						string message = ex4.Message;
-						EventLog.WriteEntry(My.MyProject.Application.Info.AssemblyName, message, EventLogEntryType.Error);
-						ProjectData.ClearProjectError();
+						EventLog.WriteEntry(My.MyProject.Application.Info.AssemblyName, ex.Message, EventLogEntryType.Error);
 					}
 				}
 			}
@@ -164,15 +135,15 @@ namespace ConsoleReadPipe
 				return _FullNameFile;
 			}
 		}
-		public string WorkDirecotry
+		public string WorkDirectory
 		{
 			get
 			{
-				return _WorkDirecotry;
+				return _WorkDirectory;
 			}
 			set
 			{
-				_WorkDirecotry = value;
+				_WorkDirectory = value;
 			}
 		}
 		public string FileName
@@ -211,21 +182,13 @@ namespace ConsoleReadPipe
 		private string GetInstantTime()
 		{
 			DateTime dateTime = DateAndTime.Now;
-			int hour = dateTime.Hour;
-			string hs = hour.ToString("00");
-			int minute = dateTime.Minute;
-			string ms = minute.ToString("00");
-			int second = dateTime.Second;
-			string ss = second.ToString("00");
-			int millisecond = dateTime.Millisecond;
-			string mss = millisecond.ToString("000");
 			// All parts come from one reading of the clock. Example output: "14.05.09:123 -- ".
-			return hs + "." + ms + "." + ss + ":" + mss + " -- ";
+			return dateTime.Hour.ToString("00") + "." + dateTime.Minute.ToString("00") + "." + dateTime.Second.ToString("00") + ":" + dateTime.Millisecond.ToString("000") + " -- ";
 		}
 		private bool CheckFolder(string Folder)
 		{
-			bool result = default(bool);
-			string text = "";
+			bool result = false;
+			string path = "";
 			string root;
 			// Paths of 3 characters or fewer, such as "C:\", are never created and return false,
 			// so the default folder is kept.
@@ -234,35 +197,30 @@ namespace ConsoleReadPipe
 				// The root is the server, such as \\server\, for a UNC path, empty for a path that
 				// starts with a separator, and the drive, such as "C:", otherwise. Folders are
 				// then created one level at a time beneath it.
-				root = Conversions.ToString(Interaction.IIf(Folder.StartsWith("\\\\"), Folder.Substring(0, checked(Folder.IndexOf("\\", 2) + 1)), Interaction.IIf(Folder.StartsWith(Conversions.ToString(System.IO.Path.DirectorySeparatorChar)), "", Folder.Substring(0, 2))));
-                if (Operators.CompareString(root, "", false) != 0)
+				root = Folder.StartsWith("\\\\") ? Folder.Substring(0, Folder.IndexOf("\\", 2) + 1) : Folder.StartsWith(System.IO.Path.DirectorySeparatorChar.ToString()) ? "" : Folder.Substring(0, 2);
+                if (root != "")
                 {
                     Folder = Folder.Substring(root.Length);
                 }
 
-                char separator = System.IO.Path.DirectorySeparatorChar;
-                string[] tx = Folder.Split(new[] { separator });
-				for (int ii = 0, loopTo = checked(tx.Length - 1); ii <= loopTo; ii = checked(ii + 1))
+                string[] folderNames = Folder.Split(System.IO.Path.DirectorySeparatorChar);
+				foreach (string folderName in folderNames)
 				{
-					string currentieme = tx[ii];
-					text = text + currentieme +"\\";
-					if (!Directory.Exists(root + text))
+					path = path + folderName +"\\";
+					if (!Directory.Exists(root + path))
 					{
 						try
 						{
 							// Empty segments from doubled or leading separators are skipped rather
 							// than created.
-							if (Operators.CompareString(currentieme, "", false) != 0)
+							if (folderName != "")
 							{
-								Directory.CreateDirectory(root + text);
+								Directory.CreateDirectory(root + path);
 							}
 						}
-						catch (Exception ex)
+						catch (Exception)
 						{
-							ProjectData.SetProjectError(ex);
-							result = false;
-							ProjectData.ClearProjectError();
-							return result;
+							return false;
 						}
 					}
 				}

@@ -46,7 +46,7 @@ namespace ConsoleReadPipe
 
             if (ArgumentList.Length > 1)
             {
-                for (int ii = 2, loopTo = (checked((int)Math.Round(unchecked((double)ArgumentList.Length) - 1d))); ii <= loopTo; ii = checked(ii + 1))
+                for (int ii = 2; ii < ArgumentList.Length; ii++)
                 {
                     string subargumento = ArgumentList[ii].Trim().ToUpper();
 
@@ -85,12 +85,12 @@ namespace ConsoleReadPipe
                                 // the program.
                                 if (ii + 1 < ArgumentList.Length)
                                 {
-                                    string pp = ArgumentList[ii + 1];
+                                    string optionValue = ArgumentList[ii + 1];
                                     switch (subargumento)
                                     {
                                         case "RETRY":
                                             {
-                                                RetryConnection = Conversions.ToInteger(pp);
+                                                RetryConnection = Conversions.ToInteger(optionValue);
                                                 MaxConnection = RetryConnection;
                                                 break;
                                             }
@@ -99,7 +99,7 @@ namespace ConsoleReadPipe
                                             {
                                                 // TIME is given in seconds and may be fractional.
                                                 // For example, 1.5 gives 1500 ms.
-                                                ReconnectionTime = checked((int)Math.Round(Conversions.ToDouble(pp) * 1000d));
+                                                ReconnectionTime = checked((int)Math.Round(Conversions.ToDouble(optionValue) * 1000d));
 
                                                 break;
                                             }
@@ -114,7 +114,6 @@ namespace ConsoleReadPipe
                 {
                     using (var pipe = new NamedPipeClientStream(ArgumentList[0], ArgumentList[1], PipeDirection.In, PipeOptions.Asynchronous))
                     {
-                        Stream x = Stream.Synchronized(pipe);
                         if (ReconnectPipe)
 
                         {
@@ -142,21 +141,21 @@ namespace ConsoleReadPipe
                             while (!ExitPipeCheck)
                             {
 
-                                string temp = sr.ReadLine();
+                                string line = sr.ReadLine();
 
-                                Console.WriteLine(temp);
+                                Console.WriteLine(line);
 
                                 // ReadLine returns null once the server disconnects. Null lines
                                 // are printed as blank lines but never logged.
-                                if (SaveToFile && temp != null)
+                                if (SaveToFile && line != null)
                                 {
-                                    log.WriteLog(temp);
+                                    log.WriteLog(line);
                                 }
 
                                 // EndOfStream blocks until more data arrives or the pipe closes, so
                                 // the loop ends when the server goes away, or when Ctrl+C closes the
                                 // reader.
-                                if (sr.EndOfStream == true)
+                                if (sr.EndOfStream)
                                 {
                                     break;
                                 }
@@ -167,7 +166,7 @@ namespace ConsoleReadPipe
                             pipe.Close();
 
                         }
-                        catch (Exception ex)
+                        catch (Exception)
                         {
 
                             Console.WriteLine("The Pipe server must be started in order to send data to it.");
