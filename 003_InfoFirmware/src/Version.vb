@@ -22,13 +22,13 @@ Public Class CVersion
     End Property
 
     Public Sub SetFromBuild(ByVal FormattedVersion As String)
-        Dim var() As String = FormattedVersion.Split(".")
-        version = CUInt(var(0))
-        version = version * 10 + var(1)
+        Dim parts() As String = FormattedVersion.Split(".")
+        version = CUInt(parts(0))
+        version = version * 10 + parts(1)
         ' With only two parts, revision and Build keep their earlier values; with three, Build does.
-        If var.Length > 2 Then
-            revision = CUInt(var(2))
-            If var.Length > 3 Then Build = CUInt(var(3))
+        If parts.Length > 2 Then
+            revision = CUInt(parts(2))
+            If parts.Length > 3 Then Build = CUInt(parts(3))
         End If
     End Sub
 
@@ -37,11 +37,11 @@ Public Class CVersion
         revision = 0
         Build = 0
         If FormattedVersion.Length > 1 Then
-            Dim var() As String = FormattedVersion.Split(".")
-            version = CUInt(var(0))
-            version = version * 10 + var(1)
-            If var.Length > 2 Then
-                Dim rev() As String = var(2).Split(" ")
+            Dim parts() As String = FormattedVersion.Split(".")
+            version = CUInt(parts(0))
+            version = version * 10 + parts(1)
+            If parts.Length > 2 Then
+                Dim rev() As String = parts(2).Split(" ")
                 Dim day As String = rev(0)
 
                 ' Packs "ddmmyy" as year<<11 + month<<7 + day, which is the layout
@@ -83,9 +83,9 @@ Module Version
 
     Private Function GetHumanReadableVersion(ByVal ver As String, Optional ByVal Revision As Boolean = True)
         If ver Is Nothing Then Return "--"
-        Dim s() As String = ver.Replace(" ", "").Split("."c, ","c)
+        Dim parts() As String = ver.Replace(" ", "").Split("."c, ","c)
         ' IIf evaluates both branches, so a fourth part is parsed even when Revision is False.
-        Return s(0) & "." & s(1) & "." & DecodeRevision(UInt16.Parse(s(2))) & IIf(Revision, "." & DecodeHM(UInt16.Parse(s(3))), "")
+        Return parts(0) & "." & parts(1) & "." & DecodeRevision(UInt16.Parse(parts(2))) & IIf(Revision, "." & DecodeHM(UInt16.Parse(parts(3))), "")
     End Function
 
     Public ReadOnly Property HumanReadableVersionWithoutRevision() As String
@@ -101,17 +101,17 @@ Module Version
     End Property
 
     Public Function FormatVersion(ByVal Version As UInt32, ByVal Revision As UInt32, ByVal Build As UInt32) As String
-        Dim var As String = ""
+        Dim text As String = ""
         Try
-            var = String.Format("v{0:D2}.{1:D1}.{2:D2}{3:D2}{4:D2} {5}{6}:{7}{8}", _
+            text = String.Format("v{0:D2}.{1:D1}.{2:D2}{3:D2}{4:D2} {5}{6}:{7}{8}", _
                                 IIf(Version > 99, Version \ 10, Version), Version Mod 10, _
                                  Revision And &H7F, (Revision >> 7) And &HF, (Revision >> 11) And &H1F, _
                                  (Build >> 4) And &HF, Build And &HF, (Build >> 12) And &HF, (Build >> 8) And &HF)
             ' A zero Build means no time was set, so the time digits are cut.
-            If Build = 0 Then var = var.Substring(0, var.Length - 5) 'remove build
+            If Build = 0 Then text = text.Substring(0, text.Length - 5) 'remove build
         Catch ex As Exception
             Debug.Print(ex.ToString)
         End Try
-        Return var
+        Return text
     End Function
 End Module
